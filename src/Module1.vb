@@ -37,6 +37,8 @@ Module Module1
         ' The handler is registered in the module constructor, so Ctrl+C during a run prints
         ' the statistics through Command_End.
         AddHandler Console.CancelKeyPress, AddressOf Ctrl_C_Pressed
+        ' WriteLineFile writes Shift_JIS, which .NET has only through the code-pages provider.
+        Encoding.RegisterProvider(CodePagesEncodingProvider.Instance)
     End Sub
 
     ''' <summary>
