@@ -73,7 +73,7 @@ Module Module1
                           " (" + CStr(100 - CInt((OkCnt / (OkCnt + NGCnt)) * 100)) + "% の損失)、"
         Else
             buffer = "   パケット数: 送信 = " + CStr(OkCnt + NGCnt) + "、受信 = " + CStr(OkCnt) + "、損失 =" + CStr(NGCnt) +
-                          "100% の損失)、"
+                          " (100% の損失)、"
         End If
         Console.WriteLine(buffer)
         If LogFile.Length > 0 Then
