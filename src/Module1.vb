@@ -221,11 +221,11 @@ Module Module1
             If msecFG Then
                 ' The timestamp is taken before Send, so it marks when the ping went out. In
                 ' CSV form the date and time are separate columns.
-                If CSVFg Then : buffer = Now.ToString("yyyy/MM/dd,hh:mm:ss.f")
-                Else : buffer = Now.ToString("yyyy/MM/dd hh:mm:ss.f") : End If
+                If CSVFg Then : buffer = Now.ToString("yyyy/MM/dd,HH:mm:ss.f")
+                Else : buffer = Now.ToString("yyyy/MM/dd HH:mm:ss.f") : End If
             Else
-                If CSVFg Then : buffer = Now.ToString("yyyy/MM/dd,hh:mm:ss")
-                Else : buffer = Now.ToString("yyyy/MM/dd hh:mm:ss") : End If
+                If CSVFg Then : buffer = Now.ToString("yyyy/MM/dd,HH:mm:ss")
+                Else : buffer = Now.ToString("yyyy/MM/dd HH:mm:ss") : End If
             End If
 
             reply = mainPing.Send(dIPAdress, TimeOut, sendbuff, options)

@@ -49,6 +49,8 @@ Public Class PingTTests
         Assert.Contains("127.0.0.1 に ping を送信しています 100 バイトのデータ:", out)
         Assert.Equal(3, Regex.Matches(out, "^127\.0\.0\.1 \d{4}/\d\d/\d\d \d\d:\d\d:\d\d 応答有 バイト数 =100 時間 =\d+ms TTL=7$", RegexOptions.Multiline).Count)
         Assert.Contains("送信 = 3、受信 = 3、損失 =0 (0% の損失)、", out)
+        Dim stamp = DateTime.ParseExact(Regex.Match(out, "\d{4}/\d\d/\d\d \d\d:\d\d:\d\d").Value, "yyyy/MM/dd HH:mm:ss", Nothing)
+        Assert.InRange((DateTime.Now - stamp).TotalMinutes, 0, 1)
     End Sub
 
     <Fact>
