@@ -51,6 +51,9 @@ Public Class PingTTests
         Assert.Contains("送信 = 3、受信 = 3、損失 =0 (0% の損失)、", out)
         Dim stamp = DateTime.ParseExact(Regex.Match(out, "\d{4}/\d\d/\d\d \d\d:\d\d:\d\d").Value, "yyyy/MM/dd HH:mm:ss", Nothing)
         Assert.InRange((DateTime.Now - stamp).TotalMinutes, 0, 1)
+        ' On a lo with a small MTU, a larger payload is fragmented and answered unless -f sets Don't Fragment.
+        Assert.Contains("応答有 バイト数 =2000", Run("127.0.0.1 -n 1 -i 0 -l 2000", "ip link set lo mtu 1280"))
+        Assert.Contains(" TimeOut", Run("127.0.0.1 -n 1 -i 0 -l 2000 -f", "ip link set lo mtu 1280"))
     End Sub
 
     <Fact>
