@@ -344,8 +344,9 @@ Module Module1
 
         Dim prop As IPGlobalProperties = IPGlobalProperties.GetIPGlobalProperties()
         nicInfoLst = NetworkInterface.GetAllNetworkInterfaces()
-        Dim idx As Integer
+        Dim idx As Integer = -1
         For Each nic In nicInfoLst
+            idx += 1
             If UCase(nic.NetworkInterfaceType.ToString()) = "TUNNEL" Then Continue For
             If nic.GetPhysicalAddress().ToString() = "" Then Continue For
             ' Only the first matching adapter is kept.
