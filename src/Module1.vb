@@ -192,17 +192,18 @@ Module Module1
     ''' </summary>
     Private Sub TripSave(TripTime As Integer)
         Static TripAll As Long
+        Static TripCnt As Long
 
         ' Replies of 0 ms are skipped for min, max and average, but OkCnt still counts them.
         If TripTime <= 0 Then Exit Sub
         If TripMin = 0 Or TripMin > TripTime Then : TripMin = TripTime : End If
         If TripMax = 0 Or TripMax < TripTime Then : TripMax = TripTime : End If
 
-        ' OkCnt is incremented before this call, so it already includes the current reply. For
-        ' example, 10 ms then 20 ms gives TripAll = 30 and OkCnt = 2, so the average is 15. An
-        ' average of 7.5 rounds to 8.
+        ' TripCnt counts the replies summed in TripAll. For example, 10 ms then 20 ms gives
+        ' TripAll = 30 and TripCnt = 2, so the average is 15. An average of 7.5 rounds to 8.
+        TripCnt += 1
         If TripAll = 0 Then : TripAll = TripTime : TripAvr = TripAll
-        Else : TripAll += TripTime : TripAvr = (TripAll / OkCnt) : End If
+        Else : TripAll += TripTime : TripAvr = (TripAll / TripCnt) : End If
 
     End Sub
     Private Sub Run_Ping(ByVal dIPAdress As String, ByVal LogFile As String, ByVal CSVFg As Boolean)
