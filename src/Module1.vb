@@ -363,7 +363,7 @@ Module Module1
     End Function
     ''' <summary>
     ''' Returns 0 on success, 3333 if the adapter is not Up, 4444 if its first two unicast
-    ''' addresses are both IPv6 link-local, and 9999 if no adapter has this Id.
+    ''' addresses, as many as it has, are all IPv6 link-local, and 9999 if no adapter has this Id.
     ''' </summary>
     Function NetworkAdpter_Get(ByVal NicID As String) As Short      'NW アダプターの情報を得る
         Dim i, ipidx As Integer
@@ -383,9 +383,9 @@ Module Module1
 
                 ' The first address that is not IPv6 link-local is used, and only the first
                 ' two addresses are checked.
-                If nic.GetIPProperties().UnicastAddresses(0).Address.IsIPv6LinkLocal = False Then
+                If nic.GetIPProperties().UnicastAddresses.Count > 0 AndAlso nic.GetIPProperties().UnicastAddresses(0).Address.IsIPv6LinkLocal = False Then
                     ipidx = 0
-                ElseIf nic.GetIPProperties().UnicastAddresses(1).Address.IsIPv6LinkLocal = False Then
+                ElseIf nic.GetIPProperties().UnicastAddresses.Count > 1 AndAlso nic.GetIPProperties().UnicastAddresses(1).Address.IsIPv6LinkLocal = False Then
                     ipidx = 1
                 Else
                     Ret = 4444 : Exit For
