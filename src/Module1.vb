@@ -10,8 +10,8 @@ Module Module1
     Const Def_TTL As Double = 64
     Public TTL As Integer = Def_TTL
 
-    Const Def_FlagM As Boolean = False
-    Public FlagM As Boolean = Def_FlagM
+    Const Def_DontFragment As Boolean = False
+    Public DontFragment As Boolean = Def_DontFragment
 
     Const Def_SendByte As Integer = 32
     Public SendByte As Integer = Def_SendByte
@@ -128,7 +128,7 @@ Module Module1
                                 End If
                             Else
                                 Console.WriteLine("エラー -n パラメータの後に実施回数を指定して下さい。") : Exit Sub : End If : FlagParam = True
-                        Case "-f" : FlagM = True
+                        Case "-f" : DontFragment = True
                         Case "-t" : If (args.Length > idx + 1) Then : TTL = args(idx + 1) : Else : Console.WriteLine("エラー -t パラメータの後にTTL(Time To Live)の値を指定して下さい。") : Exit Sub : End If : FlagParam = True
                         Case "-w" : If (args.Length > idx + 1) Then : TimeOut = args(idx + 1) : Else : Console.WriteLine("エラー -w パラメータの後にタイムアウトの値 (ミリ秒)を指定して下さい。") : Exit Sub : End If : FlagParam = True
                         Case "-s" : If (args.Length > idx + 1) Then : buff = args(idx + 1) : Else : Console.WriteLine("エラー -s パラメータの後にソースアドレスを指定して下さい。") : Exit Sub : End If : FlagParam = True
@@ -214,7 +214,7 @@ Module Module1
         If mainPing Is Nothing Then mainPing = New Ping()
 
         ' Don't Fragment is set only with -f.
-        Dim options As PingOptions = New PingOptions(TTL, FlagM)
+        Dim options As PingOptions = New PingOptions(TTL, DontFragment)
 
         ' The payload is SendByte copies of "A", one byte each in ASCII.
         Dim sendbuff As Byte() = Encoding.ASCII.GetBytes(New String("A"c, SendByte))
