@@ -369,7 +369,7 @@ Module Module1
         Dim i, ipidx As Integer
         Dim bin As String
         Dim macAddr As System.Net.NetworkInformation.PhysicalAddress
-        Dim ipBytes As Byte()
+        Dim macBytes As Byte()
         Dim nicInfoLst As NetworkInterface() = NetworkInterface.GetAllNetworkInterfaces()
         Dim AdapterID As String = ""
         Dim Ret As Short = 9999
@@ -396,11 +396,11 @@ Module Module1
                 End If
 
                 macAddr = nic.GetPhysicalAddress()
-                ipBytes = macAddr.GetAddressBytes()
+                macBytes = macAddr.GetAddressBytes()
                 ' Each MAC byte becomes two hex digits joined by colons. For example, bytes 0A
                 ' and 1B become "0A:1B".
-                For i = 0 To ipBytes.Length - 1
-                    bin = UCase(Hex(ipBytes(i)))
+                For i = 0 To macBytes.Length - 1
+                    bin = UCase(Hex(macBytes(i)))
                     If Len(bin) = 1 Then : bin = "0" + bin : End If
                     If i = 0 Then : AdapterID = bin
                     Else : AdapterID += ":" + bin : End If
