@@ -110,7 +110,6 @@ Module Module1
         Dim FlagC As Boolean = False
         Try
             If args.Length > 0 Then
-                Dim argsary As String() = Environment.GetCommandLineArgs
                 ' The count is reset to 4 here. A -n value below -1 matches neither branch
                 ' below and leaves it at 4.
                 idx = 0 : RunCnt = Def_RunCnt
@@ -338,12 +337,10 @@ Module Module1
     ''' </summary>
     Function LanAdapterList_Get(ByRef LocalAdapterIdx As Short, Optional DefAdapterNm As String = "イーサネット アダプター ローカル エリア接続:") As Short
         Dim nicInfoLst As NetworkInterface() = NetworkInterface.GetAllNetworkInterfaces()
-        Dim AdapterID As String = ""
 
         LocalAdapterIdx = -1
         Dim Ret As Short = 9999
 
-        Dim prop As IPGlobalProperties = IPGlobalProperties.GetIPGlobalProperties()
         nicInfoLst = NetworkInterface.GetAllNetworkInterfaces()
         Dim idx As Integer = -1
         For Each nic In nicInfoLst
@@ -374,7 +371,6 @@ Module Module1
         Dim AdapterID As String = ""
         Dim Ret As Short = 9999
 
-        Dim prop As IPGlobalProperties = IPGlobalProperties.GetIPGlobalProperties()
         nicInfoLst = NetworkInterface.GetAllNetworkInterfaces()
         For Each nic In nicInfoLst
             If nic.Id = NicID Then
