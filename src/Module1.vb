@@ -7,7 +7,7 @@ Module Module1
     Public mainPing As Ping = Nothing
     Const ApVer As String = "1.0"
 
-    Const Def_TTL As Double = 64
+    Const Def_TTL As Integer = 64
     Public TTL As Integer = Def_TTL
 
     Const Def_DontFragment As Boolean = False
