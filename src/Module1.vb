@@ -264,7 +264,7 @@ Module Module1
     ''' ヘルプの表示
     ''' </summary>
     Private Sub Help_Write()
-        Console.WriteLine("PingT バージョン:1.0")
+        Console.WriteLine("PingT バージョン:" + ApVer)
         Console.WriteLine("使用法: pingt [-i 実施間隔] [-n 実施数] [-l サイズ] [-m] [-f] [-t TTL] ")
         Console.WriteLine("      [-w タイムアウト] [-o 出力ファイル名] [-c CSV形式で保存]")
         Console.WriteLine("オプション:")
@@ -335,7 +335,7 @@ Module Module1
     ''' Tunnel adapters and adapters without a MAC address are skipped. Returns 3333 when no
     ''' name contains DefAdapterNm, otherwise 0.
     ''' </summary>
-    Function LanAdapterList_Get(ByRef LocalAdapterIdx As Short, Optional DefAdapterNm As String = "イーサネット アダプター ローカル エリア接続:") As Short
+    Function LanAdapterList_Get(ByRef LocalAdapterIdx As Short, Optional DefAdapterNm As String = DefAdapterName) As Short
         Dim nicInfoLst As NetworkInterface() = NetworkInterface.GetAllNetworkInterfaces()
 
         LocalAdapterIdx = -1
