@@ -341,7 +341,6 @@ Module Module1
         LocalAdapterIdx = -1
         Dim Ret As Short = 9999
 
-        nicInfoLst = NetworkInterface.GetAllNetworkInterfaces()
         Dim idx As Integer = -1
         For Each nic In nicInfoLst
             idx += 1
@@ -371,7 +370,6 @@ Module Module1
         Dim AdapterID As String = ""
         Dim Ret As Short = 9999
 
-        nicInfoLst = NetworkInterface.GetAllNetworkInterfaces()
         For Each nic In nicInfoLst
             If nic.Id = NicID Then
                 Dim ipInfo As IPInterfaceProperties = nic.GetIPProperties()
